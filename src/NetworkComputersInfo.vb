@@ -151,7 +151,7 @@ Public Class NetworkComputersInfo
     <CustomPermissionAttribute(SecurityAction.LinkDemand)>
     Public Overloads Function ListComputers(ByVal domainName As String) As Collections.ObjectModel.Collection(Of ComputerDetail)
         Dim Info101 As NativeMethods.Net32API.ComputerInfo101
-        Dim Bufptr As Int32
+        Dim Bufptr As IntPtr
         Dim EntriesRead As Int32, TotalEntries As Int32, Res As Int32
         Dim ResumeHandle As Int32
         Dim ServerType As Int32 = 100 + 1
@@ -171,18 +171,18 @@ Public Class NetworkComputersInfo
 
         ' Bufptr is moved forward for each entry, so the start address is kept to free the
         ' whole buffer afterwards.
-        Dim bufferStart As Int32 = Bufptr
+        Dim bufferStart As IntPtr = Bufptr
         ' Only the EntriesRead entries returned by this single call are listed. With zero
         ' entries the loop body never runs and the buffer is still freed.
         For x = 0 To EntriesRead - 1
             'Collect each entry
-            Dim entryPtr As New IntPtr(Bufptr)
+            Dim entryPtr As IntPtr = Bufptr
             ' PtrToStructure copies the entry, including its strings, into managed memory, so
             ' the objects stay valid after the buffer is freed.
             Info101 = CType(Marshal.PtrToStructure(entryPtr, GetType(NativeMethods.Net32API.ComputerInfo101)), NativeMethods.Net32API.ComputerInfo101)
-            ' Entries lie back to back, so the pointer steps by the size Len reports for one
-            ' structure.
-            Bufptr = Bufptr + Len(Info101)
+            ' Entries lie back to back, so the pointer steps by the size Marshal.SizeOf reports
+            ' for one structure.
+            Bufptr = Bufptr + Marshal.SizeOf(Info101)
 
             server = New ComputerDetail( _
                                         Info101.Platform_ID, _
