@@ -81,8 +81,9 @@ Friend NotInheritable Class CustomPermission
             Throw New ArgumentException(My.Resources.Argument_WrongType, Me.GetType().FullName)
 
         End Try
-        ' The result is True only when both flags match.
-        If unrestricted = targetCopy.unrestricted Then
+        ' A restricted instance is a subset of any target; an unrestricted one only of an
+        ' unrestricted target.
+        If Not unrestricted OrElse targetCopy.unrestricted Then
             Return True
         Else
             Return False

@@ -51,7 +51,8 @@ Public Class NetworkComputersTests
         Assert.Same(none, unrestricted.Intersect(none))
         Assert.Null(unrestricted.Intersect(Nothing))
         Assert.True(none.IsSubsetOf(none))
-        Assert.False(none.IsSubsetOf(unrestricted))
+        Assert.True(none.IsSubsetOf(unrestricted))
+        Assert.False(unrestricted.IsSubsetOf(none))
         Assert.False(unrestricted.IsSubsetOf(Nothing))
         Assert.True(none.IsSubsetOf(Nothing))
 
