@@ -154,12 +154,12 @@ Public Class NetworkComputersInfo
         Dim Bufptr As IntPtr
         Dim EntriesRead As Int32, TotalEntries As Int32, Res As Int32
         Dim ResumeHandle As Int32
-        Dim ServerType As Int32 = 100 + 1
-        Dim x As Int32, Err As Int32
+        Dim Level As Int32 = 101
+        Dim x As Int32
         Dim server As ComputerDetail
         Dim serverCollection As New Collections.ObjectModel.Collection(Of ComputerDetail)
         'Geting Server informations
-        Res = NativeMethods.Net32API.NetServerEnum(0, ServerType, Bufptr, -1, EntriesRead, TotalEntries, -1, domainName, ResumeHandle)
+        Res = NativeMethods.Net32API.NetServerEnum(0, Level, Bufptr, -1, EntriesRead, TotalEntries, -1, domainName, ResumeHandle)
         ' Call the API to enumerate servers
         If Res <> 0 Then
             'Raise Error Message
@@ -176,10 +176,9 @@ Public Class NetworkComputersInfo
         ' entries the loop body never runs and the buffer is still freed.
         For x = 0 To EntriesRead - 1
             'Collect each entry
-            Dim entryPtr As IntPtr = Bufptr
             ' PtrToStructure copies the entry, including its strings, into managed memory, so
             ' the objects stay valid after the buffer is freed.
-            Info101 = CType(Marshal.PtrToStructure(entryPtr, GetType(NativeMethods.Net32API.ComputerInfo101)), NativeMethods.Net32API.ComputerInfo101)
+            Info101 = CType(Marshal.PtrToStructure(Bufptr, GetType(NativeMethods.Net32API.ComputerInfo101)), NativeMethods.Net32API.ComputerInfo101)
             ' Entries lie back to back, so the pointer steps by the size Marshal.SizeOf reports
             ' for one structure.
             Bufptr = Bufptr + Marshal.SizeOf(Info101)
@@ -196,7 +195,7 @@ Public Class NetworkComputersInfo
             server = Nothing
         Next
         ' Free the allocated buffer.
-        Err = NativeMethods.Net32API.NetApiBufferFree(bufferStart)
+        NativeMethods.Net32API.NetApiBufferFree(bufferStart)
 
         ' The buffer has been freed by now, and the collection holds only managed copies.
         Return serverCollection
