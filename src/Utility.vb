@@ -94,11 +94,11 @@ Public Class Utilities
                 Next 'logFile
             End If
         Catch ex As IO.IOException
-            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name.ToString, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name.ToString))
+            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name))
         Catch ex As SecurityException
-            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name.ToString, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name.ToString))
+            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name))
         Catch ex As UnauthorizedAccessException
-            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name.ToString, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name.ToString))
+            RaiseEvent LogException(System.Reflection.MethodBase.GetCurrentMethod.Name, New LorrinixExceptionEventArgs(ex, System.Reflection.MethodBase.GetCurrentMethod.Name))
         Catch ex As Exception
             Throw New ArgumentException(My.Resources.Argument_DeleteLogsFailed, ex)
         End Try
@@ -259,7 +259,7 @@ Public Class Utilities
             End Select
         Next c
         If raiseLogEvent Then
-            RaiseEvent LogMessage(Me, New LorrinixLogEventArgs("Telephone number to clean " & telephoneNumber & " numeric only " & numericOnly & " cleaned " & sb.ToString.Trim & " (" & System.Reflection.MethodBase.GetCurrentMethod.Name.ToString & ")"))
+            RaiseEvent LogMessage(Me, New LorrinixLogEventArgs("Telephone number to clean " & telephoneNumber & " numeric only " & numericOnly & " cleaned " & sb.ToString.Trim & " (" & System.Reflection.MethodBase.GetCurrentMethod.Name & ")"))
         End If
         Return sb.ToString.Trim
     End Function 'CleanTelephoneNumber
