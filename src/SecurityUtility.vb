@@ -50,17 +50,17 @@ Friend NotInheritable Class CustomPermission
         If target Is Nothing Then
             Return Nothing
         End If
-        Dim targetCopy As CustomPermission
+        Dim targetPermission As CustomPermission
         Try
             ' Any target that is not a CustomPermission is reported as an ArgumentException
             ' instead of a cast error.
-            targetCopy = CType(target, CustomPermission)
+            targetPermission = CType(target, CustomPermission)
         Catch ex As Exception
             Throw New ArgumentException(My.Resources.Argument_WrongType, Me.GetType().FullName)
         End Try
         ' When the target is unrestricted the result is a copy of this instance; otherwise the
         ' target itself is returned, not a copy.
-        If targetCopy.unrestricted Then
+        If targetPermission.unrestricted Then
             Return Copy()
         Else
             Return target
@@ -74,16 +74,16 @@ Friend NotInheritable Class CustomPermission
             ' subset of it.
             Return Not unrestricted
         End If
-        Dim targetCopy As CustomPermission
+        Dim targetPermission As CustomPermission
         Try
-            targetCopy = CType(target, CustomPermission)
+            targetPermission = CType(target, CustomPermission)
         Catch ex As Exception
             Throw New ArgumentException(My.Resources.Argument_WrongType, Me.GetType().FullName)
 
         End Try
         ' A restricted instance is a subset of any target; an unrestricted one only of an
         ' unrestricted target.
-        If Not unrestricted OrElse targetCopy.unrestricted Then
+        If Not unrestricted OrElse targetPermission.unrestricted Then
             Return True
         Else
             Return False
