@@ -7,6 +7,8 @@ Imports System.Security.Cryptography
 Friend Class Encryption
 
     Private m_Salt As Byte()
+    Private m_Passkey As String
+    Private m_Key As Byte()
 
     Public Sub New(ByVal securityToken As String)
         Using sha As SHA256 = SHA256.Create()
@@ -39,9 +41,14 @@ Friend Class Encryption
 
     Private Function CreateAes(ByVal passkey As String) As Aes
         Dim aes As Aes = Aes.Create()
-        Using derive As New Rfc2898DeriveBytes(passkey, m_Salt, 10000)
-            aes.Key = derive.GetBytes(32)
-        End Using
+        ' The derivation is slow on purpose, so its key is kept for the next value.
+        If m_Key Is Nothing OrElse passkey <> m_Passkey Then
+            Using derive As New Rfc2898DeriveBytes(passkey, m_Salt, 10000)
+                m_Key = derive.GetBytes(32)
+            End Using
+            m_Passkey = passkey
+        End If
+        aes.Key = m_Key
         Return aes
     End Function
 
